@@ -75,10 +75,10 @@ Public Class RemotePost
     End Sub
 
     '7/06/2007
-    Public Sub AddParamEncoded(ByVal name As String, ByVal value As String)
+    Public Sub AddParamEncoded(ByVal theParamName As String, ByVal theParamValue As String)
         ' This uses the same ISO-8859-15 encoding as the request body, so the escaped bytes match
         ' what the server decodes.
-        Inputs.Add(name, UrlEncode(value, System.Text.Encoding.GetEncoding("iso-8859-15")))
+        Inputs.Add(theParamName, UrlEncode(theParamValue, System.Text.Encoding.GetEncoding("iso-8859-15")))
     End Sub
     '-----------------
 

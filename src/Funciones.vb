@@ -7,6 +7,16 @@ Module Funciones
 
     Public gbSaltarConfirmPresentacion As Boolean = False
 
+    ' TicketGOV: IniEnv starts a sending, EnvDat sends its data and PresEnv files it. The names
+    ' ending in T are the TEST addresses; gsUrl holds the one in use.
+    Public gsUrl As String = ""
+    Public gsUrlIniEnv As String = "https://www1.agenciatributaria.gob.es/wlpl/TGVI-JDIT/IniEnv"
+    Public gsUrlIniEnvT As String = "https://www7.aeat.es/wlpl/TGVI-JDIT/IniEnv"
+    Public gsUrlEnvDat As String = "https://www1.agenciatributaria.gob.es/wlpl/TGVI-JDIT/EnvDat"
+    Public gsUrlEnvDatT As String = "https://www7.aeat.es/wlpl/TGVI-JDIT/EnvDat"
+    Public gsUrlPresEnv As String = "https://www1.agenciatributaria.gob.es/wlpl/TGVI-JDIT/PresEnv"
+    Public gsUrlPresEnvT As String = "https://www7.aeat.es/wlpl/TGVI-JDIT/PresEnv"
+
     ''' <summary>
     ''' Truncates the log so each run starts empty. The path must match the one in EscribirLog.
     ''' </summary>

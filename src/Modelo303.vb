@@ -222,7 +222,7 @@ Module Modelo303
     ''' A reply without &lt;E00&gt; counts as success. An absent closing tag makes Substring throw,
     ''' which the caller's Catch logs as a failure.
     ''' </summary>
-    Private Function ParsePresentacion(psHtmlToParse As String) As String
+    Friend Function ParsePresentacion(psHtmlToParse As String) As String
         Dim i_pos As Integer
         Dim i_final As Integer
         Dim sResult As String = ""

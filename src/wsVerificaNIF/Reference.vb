@@ -167,6 +167,52 @@ Namespace wsVerificaNIF
     End Class
     
     '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.7.3056.0"),  _
+     System.SerializableAttribute(),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code"),  _
+     System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=true, [Namespace]:="http://www2.agenciatributaria.gob.es/static_files/common/internet/dep/aplicaciones/"& _ 
+        "es/aeat/burt/jdit/ws/VNifV2Sal.xsd")>  _
+    Public Class VNifV2SalContribuyente
+        
+        Private nifField As String
+        
+        Private nombreField As String
+        
+        Private resultadoField As String
+        
+        '''<remarks/>
+        Public Property Nif() As String
+            Get
+                Return Me.nifField
+            End Get
+            Set
+                Me.nifField = value
+            End Set
+        End Property
+        
+        '''<remarks/>
+        Public Property Nombre() As String
+            Get
+                Return Me.nombreField
+            End Get
+            Set
+                Me.nombreField = value
+            End Set
+        End Property
+        
+        '''<remarks/>
+        Public Property Resultado() As String
+            Get
+                Return Me.resultadoField
+            End Get
+            Set
+                Me.resultadoField = value
+            End Set
+        End Property
+    End Class
+    
+    '''<remarks/>
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.7.3056.0"),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code")>  _
