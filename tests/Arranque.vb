@@ -18,7 +18,7 @@ Public Class Arranque
     ''' <summary>Each action refuses one parameter more than it reads, with its own log line.</summary>
     <Fact>
     Sub DemasiadosParametros()
-        Dim limites = {("VNIF", "", 0), ("DFREF", "DFRef", 6), ("DFCERT", "DFCert", 5), ("DFPIN", "DFPIN", 6), ("DFSOC", "DFSOC", 4),
+        Dim limites = {("DFREF", "DFRef", 6), ("DFCERT", "DFCert", 5), ("DFPIN", "DFPIN", 6), ("DFSOC", "DFSOC", 4),
                        ("VALINF", "ValInf", 3), ("IMPINF", "ImpInf", 4), ("PREINF", "PREINF", 3), ("PRETGVI", "PRETGVI", 3),
                        ("VAL714", "Val714", 3), ("PRE714", "PRE714", 4), ("VAL100", "Val100", 4), ("PRE100", "PRE100", 4),
                        ("VAL111", "Val111", 2), ("PRE111", "PRE111", 3), ("VAL115", "Val115", 2), ("PRE115", "PRE115", 3),
@@ -27,7 +27,7 @@ Public Class Arranque
                        ("VAL303", "Val303", 2), ("PRE303", "PRE303", 3), ("PRE308", "PRE308", 4), ("PRE309", "PRE309", 4),
                        ("PRE216", "PRE216", 4), ("PRE322", "PRE322", 3), ("PRE353", "PRE353", 4), ("VAL390", "Val390", 2),
                        ("PRE390", "PRE390", 3), ("PRELOTES", "PRELOTES", 2), ("RATDOM", "RATDOM", 6)}
-        For Each l In limites.Where(Function(x) x.Item3 > 0)
+        For Each l In limites
             Dim d = NuevaCarpeta()
             Assert.Equal(-1, Ejecutar(d, Nothing, {l.Item1.ToLower()}.Concat(Enumerable.Repeat("2024", l.Item3 + 1)).ToArray()))
             Assert.Contains(l.Item2 & " - Arranque fallido. Demasiados parámetros", Log(d))
