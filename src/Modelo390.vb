@@ -125,11 +125,7 @@ Module Modelo390
 
         If iresp = DialogResult.OK Then
             Try
-                If psSerieCert <> "" Then
-                    oPost.PostWithCert_Modelos(sFirmante, psSerieCert)
-                Else
-                    oPost.PostWithCert_Modelos(sFirmante, "")
-                End If
+                oPost.PostWithCert_Modelos(sFirmante, psSerieCert)
 
                 Dim sRespuesta() As String = Modelo303.ParsePresentacion(oPost.RespuestaPostString).Split("#")
 
@@ -152,11 +148,7 @@ Module Modelo390
 
                     oPost2.Url = sURLSC & "/wlpl/inwinvoc/es.aeat.dit.adu.eeca.catalogo.vis.VisualizaSc?COMPLETA=SI&ORIGEN=E&NIF=" & sFirmante & "&CSV=" & sRespuesta(1).Split("|")(0)
 
-                    If psSerieCert <> "" Then
-                        oPost2.PostWithCert_DownloadPDF(sFirmante, psSerieCert)
-                    Else
-                        oPost2.PostWithCert_DownloadPDF(sFirmante, "")
-                    End If
+                    oPost2.PostWithCert_DownloadPDF(sFirmante, psSerieCert)
 
                     If oPost2.TipoDevuelto = "PDF" Then
                         GuardaFicheroPDF(oPost2.RespuestaPostByte, IO.Path.GetDirectoryName(psFicheroValidar), "PRE_" & IO.Path.GetFileNameWithoutExtension(psFicheroValidar))
