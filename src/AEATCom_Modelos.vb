@@ -272,6 +272,7 @@ Module Modelo100
             msRetorno = "ERROR#"
             For miIndice = 0 To 99
                 ' Format(miIndice, "00") builds the two-digit tags, for example 7 gives <E07>.
+                If psHtmlToParse.IndexOf("<E" & Format(miIndice, "00") & ">") = -1 Then Exit For
                 miniIndice = psHtmlToParse.IndexOf("<E" & Format(miIndice, "00") & ">") + 5
                 msBloque = psHtmlToParse.Substring(miniIndice)
                 imaxiIndice = msBloque.IndexOf("</E" & Format(miIndice, "00") & ">")
@@ -392,22 +393,22 @@ Module Modelo111
         Dim mrFicheroEntrada As StreamReader
         Dim miRemote As New RemotePost
         Dim msRetorno As String
-        mrFicheroEntrada = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
-        Dim msFichero As String = mrFicheroEntrada.ReadToEnd.Replace(vbCrLf, "")
-
-        miRemote.Url = "https://www6.aeat.es/wlpl/PFTW-PICW/ServVali"
-
-        miRemote.AddParamEncoded("IDI", "ES")
-        miRemote.AddParamEncoded("FIC", msFichero)
-
-        'Resto de parametros.
-        miRemote.AddParamEncoded("RUT", "")
-        miRemote.AddParamEncoded("PRG", "")
-        miRemote.AddParamEncoded("FIN", "F")
-        miRemote.AddParamEncoded("EJF", psAnoFiscal)
-        miRemote.AddParamEncoded("MOD", "111")
-
         Try
+            mrFicheroEntrada = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
+            Dim msFichero As String = mrFicheroEntrada.ReadToEnd.Replace(vbCrLf, "")
+
+            miRemote.Url = "https://www6.aeat.es/wlpl/PFTW-PICW/ServVali"
+
+            miRemote.AddParamEncoded("IDI", "ES")
+            miRemote.AddParamEncoded("FIC", msFichero)
+
+            'Resto de parametros.
+            miRemote.AddParamEncoded("RUT", "")
+            miRemote.AddParamEncoded("PRG", "")
+            miRemote.AddParamEncoded("FIN", "F")
+            miRemote.AddParamEncoded("EJF", psAnoFiscal)
+            miRemote.AddParamEncoded("MOD", "111")
+
             miRemote.Post()
             Select Case miRemote.TipoDevuelto
                 Case "HTML"
@@ -450,6 +451,7 @@ Module Modelo111
             mrFicheroEntrada = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
 
             msFichero = mrFicheroEntrada.ReadToEnd.Replace(vbCrLf, "")
+            mrFicheroEntrada.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -476,6 +478,7 @@ Module Modelo111
 
             miRemote.AddParamEncoded("IDI", "ES")
             miRemote.AddParamEncoded("F01", msFichero)
+            mrFicheroEntrada.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroParam)
             EscribirLog(ex.ToString)
@@ -601,6 +604,7 @@ Module Modelo111
         Else
             msRetorno = "ERROR#"
             For miIndice = 0 To 99
+                If psHtmlToParse.IndexOf("<E" & Format(miIndice, "00") & ">") = -1 Then Exit For
                 miniIndice = psHtmlToParse.IndexOf("<E" & Format(miIndice, "00") & ">") + 5
                 msBloque = psHtmlToParse.Substring(miniIndice)
                 imaxiIndice = msBloque.IndexOf("</E" & Format(miIndice, "00") & ">")

@@ -46,6 +46,7 @@ Module Modelo309
             ' Only CR LF pairs are removed, so the whole return travels as one F01 value; a lone
             ' LF would stay in the text. Both input files are read as ISO-8859-15.
             lsTextoFichero = _myStream.ReadToEnd.Replace(vbCrLf, "")
+            _myStream.Close()
 
         Catch _e As Exception
             Funciones.EscribirLog("Fichero:" & psFicheroValidar)
@@ -131,6 +132,7 @@ Module Modelo309
                     objRemotoPost.AddParamEncoded("IDI", "ES")
                     objRemotoPost.AddParamEncoded("F01", lsTextoFichero)
             End Select
+            _myStreamPar.Close()
 
         Catch _e As Exception
             Funciones.EscribirLog("Fichero:" & psFicheroParam)
@@ -320,15 +322,15 @@ Module Modelo309
             '--------------------------------------------------------------------------
             lsRetorno = "ERROR#"
 
-            ' Reads all hundred codes E00 to E99 in order. "<E05>" is also five characters, so the
-            ' same +5 offset applies.
+            ' Reads the codes E00 to E99 in order, up to the first one missing. "<E05>" is also five
+            ' characters, so the same +5 offset applies.
             For j = 0 To 99
 
+                If psHtmlToParse.IndexOf("<E" & Format(j, "00") & ">") = -1 Then Exit For
                 i = psHtmlToParse.IndexOf("<E" & Format(j, "00") & ">") + 5
                 lsTextoToParse = psHtmlToParse.Substring(i)
                 ' Each opening tag is searched in the whole reply, so the codes may appear in any
-                ' order. Every closing tag from E00 to E99 must still be present, or Substring
-                ' throws.
+                ' order.
                 i = lsTextoToParse.IndexOf("</E" & Format(j, "00") & ">")
                 lsRetorno += lsTextoToParse.Substring(0, i) & vbCrLf
 
@@ -379,6 +381,7 @@ Module Modelo322
             _myStream = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             ' CR LF pairs are stripped so the return goes as one F01 value.
             lsTextoFichero = _myStream.ReadToEnd.Replace(vbCrLf, "")
+            _myStream.Close()
 
         Catch _e As Exception
             Funciones.EscribirLog("Fichero:" & psFicheroValidar)
@@ -416,6 +419,7 @@ Module Modelo322
             objRemotoPost.AddParamEncoded("FIR", "FirmaBasica")
             objRemotoPost.AddParamEncoded("IDI", "ES")
             objRemotoPost.AddParamEncoded("F01", lsTextoFichero)
+            _myStreamPar.Close()
 
         Catch _e As Exception
             Funciones.EscribirLog("Fichero:" & psFicheroParam)
@@ -595,6 +599,7 @@ Module Modelo322
 
             For j = 0 To 99
 
+                If psHtmlToParse.IndexOf("<E" & Format(j, "00") & ">") = -1 Then Exit For
                 i = psHtmlToParse.IndexOf("<E" & Format(j, "00") & ">") + 5
                 lsTextoToParse = psHtmlToParse.Substring(i)
                 i = lsTextoToParse.IndexOf("</E" & Format(j, "00") & ">")
@@ -646,6 +651,7 @@ Module Modelo353
             _myStream = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             ' CR LF pairs are stripped so the return goes as one F01 value.
             lsTextoFichero = _myStream.ReadToEnd.Replace(vbCrLf, "")
+            _myStream.Close()
 
         Catch _e As Exception
             Funciones.EscribirLog("Fichero:" & psFicheroValidar)
@@ -738,6 +744,7 @@ Module Modelo353
                     objRemotoPost.AddParamEncoded("F01", lsTextoFichero)
 
             End Select
+            _myStreamPar.Close()
 
         Catch _e As Exception
             Funciones.EscribirLog("Fichero:" & psFicheroParam)
@@ -775,7 +782,7 @@ Module Modelo353
             '--------------------------------------------------------------------------
             Try
 
-                objRemotoPost.PostWithCert_Modelos(lsNIFPresentador, "")
+                objRemotoPost.PostWithCert_Modelos(lsNIFPresentador, psSerieCert)
 
 
                 '---------------------------------------------------------------------------
@@ -818,7 +825,7 @@ Module Modelo353
                     ' acknowledgement. The host differs from the submission host in TEST.
                     objRemotoDownloadPDF.Url = lsUrl & "/wlpl/inwinvoc/es.aeat.dit.adu.eeca.catalogo.vis.VisualizaSc?COMPLETA=SI&ORIGEN=E&NIF=" & lsNIFPresentador & "&CSV=" & lsRespuestaParseArray(1).Split("|"c)(0)
 
-                    objRemotoDownloadPDF.PostWithCert_DownloadPDF(lsNIFPresentador, "")
+                    objRemotoDownloadPDF.PostWithCert_DownloadPDF(lsNIFPresentador, psSerieCert)
                     ' The PDF is saved only when one is returned, as PRE_ plus the return file's
                     ' base name. The receipt below is written either way.
                     If objRemotoDownloadPDF.TipoDevuelto = "PDF" Then
@@ -914,6 +921,7 @@ Module Modelo353
 
             For j = 0 To 99
 
+                If psHtmlToParse.IndexOf("<E" & Format(j, "00") & ">") = -1 Then Exit For
                 i = psHtmlToParse.IndexOf("<E" & Format(j, "00") & ">") + 5
                 lsTextoToParse = psHtmlToParse.Substring(i)
                 i = lsTextoToParse.IndexOf("</E" & Format(j, "00") & ">")

@@ -68,10 +68,12 @@ Public Class ConfirmPresentacion
         End If
         Funciones.EscribirLog("Certificado encontrado: " & Col(0).Subject)
         certDigital = Col(0)
-        ' The shown name is the subject's O= value up to the next comma: "CN=x, O=Empresa, C=ES"
-        ' gives "Empresa".
+        ' The shown name is the subject's O= value up to the next comma or the end: "CN=x,
+        ' O=Empresa, C=ES" gives "Empresa". A subject without O= shows its CN.
+        If certDigital.Subject.IndexOf("O=") = -1 Then Return certDigital.GetNameInfo(X509NameType.SimpleName, False)
         Inicio = certDigital.Subject.IndexOf("O=") + 2
         Final = certDigital.Subject.IndexOf(",", Inicio)
+        If Final = -1 Then Final = certDigital.Subject.Length
         Return certDigital.Subject.Substring(Inicio, Final - Inicio)
     End Function
 

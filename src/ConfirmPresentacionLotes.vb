@@ -53,9 +53,12 @@ Public Class ConfirmPresentacionLotes
 
         myCert = myFoundCerts.Item(0)
 
-        ' Takes the subject's O= value up to the next comma. "CN=A, O=X Y, C=ES" gives "X Y".
+        ' Takes the subject's O= value up to the next comma or the end. "CN=A, O=X Y, C=ES" gives
+        ' "X Y". A subject without O= gives its CN.
+        If myCert.Subject.IndexOf("O=") = -1 Then Return myCert.GetNameInfo(X509NameType.SimpleName, False)
         Dim itemp As Integer = myCert.Subject.IndexOf("O=") + 2
         Dim ifin As Integer = myCert.Subject.IndexOf(",", itemp)
+        If ifin = -1 Then ifin = myCert.Subject.Length
         Return myCert.Subject.Substring(itemp, ifin - itemp)
 
     End Function

@@ -14,22 +14,23 @@ Module DatosFiscaleSociedades
         Dim objRemotePost As RemotePost = New RemotePost()
         strResult = ""
 
-        ' Only fiscal year 2019 gets a URL. For any other year no file is written.
-        Select Case psAnoFiscal
-            Case 2019
-                objRemotePost.Url = "https://www1.agenciatributaria.gob.es/wlpl/IIIC-DFIS/DesSocDF19Pei"
-                objRemotePost.Url &= "?nif=" & psNIFCIF
-        End Select
-
-        ' When the adviser's NIF differs from the company's, the certificate is chosen by the
-        ' adviser's NIF. The query names the company through the nif parameter either way.
-        If psNIFCIFAsesor = psNIFCIF Then
-            strResult = objRemotePost.PostWithCertDF(psNIFCIF)
-        Else
-            strResult = objRemotePost.PostWithCertDF(psNIFCIFAsesor)
-        End If
-
+        ' Only fiscal year 2019 gets a URL. For any other year the request fails and no file is
+        ' written.
         Try
+            Select Case psAnoFiscal
+                Case 2019
+                    objRemotePost.Url = "https://www1.agenciatributaria.gob.es/wlpl/IIIC-DFIS/DesSocDF19Pei"
+                    objRemotePost.Url &= "?nif=" & psNIFCIF
+            End Select
+
+            ' When the adviser's NIF differs from the company's, the certificate is chosen by the
+            ' adviser's NIF. The query names the company through the nif parameter either way.
+            If psNIFCIFAsesor = psNIFCIF Then
+                strResult = objRemotePost.PostWithCertDF(psNIFCIF)
+            Else
+                strResult = objRemotePost.PostWithCertDF(psNIFCIFAsesor)
+            End If
+
             Select Case psAnoFiscal
                 Case 2019
                     If strResult.IndexOf("0DFIS2019") <> -1 Then

@@ -351,7 +351,16 @@ Module DatosFiscales
                 oRemotePost2.AddCookie("PIN24V", oRemotePost.Cookie2)
                 oRemotePost2.AddParamEncoded("nif", psNIF)
                 oRemotePost2.AddParamEncoded("pdp", "S")
-                oRemotePost2.Url = "https://www6.agenciatributaria.gob.es/wlpl/DFPA-D162/SvDesDF16Pei"
+                Select Case psAnoFiscal
+                    Case 2016
+                        oRemotePost2.Url = "https://www6.agenciatributaria.gob.es/wlpl/DFPA-D162/SvDesDF16Pei"
+                    Case 2017
+                        oRemotePost2.Url = "https://www6.agenciatributaria.gob.es/wlpl/DFPA-D172/SvDesDF17Pei"
+                    Case 2018
+                        oRemotePost2.Url = "https://www6.agenciatributaria.gob.es/wlpl/DFPA-D182/SvDesDF18Pei"
+                    Case 2019
+                        oRemotePost2.Url = "https://www6.agenciatributaria.gob.es/wlpl/DFPA-D182/SvDesDF19Pei"
+                End Select
 
                 oRemotePost2.Post()
                 sResultado = oRemotePost2.RespuestaPostString

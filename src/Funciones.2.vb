@@ -113,8 +113,8 @@ Public Class RemotePost
         If ((Cookies.HasKeys)) Then
             'Hay Cookies que añadir
             For i As Integer = 0 To Cookies.Count - 1
-                ' This adds one Cookie header entry per stored name, formatted as name=value.
-                WebClient.Headers.Add("Cookie", Cookies.Keys(i) & "=" & Cookies(i))
+                ' All the stored names go in one Cookie header, as name=value pairs joined by "; ".
+                WebClient.Headers("Cookie") &= If(i = 0, "", "; ") & Cookies.Keys(i) & "=" & Cookies(i)
             Next
         End If
 
@@ -122,9 +122,9 @@ Public Class RemotePost
         'se obtiene el tipo de contenido que devuelve
         Dim ct As String
         ' The Content-Type is compared as an exact string, so only the spellings listed below are
-        ' recognised. Any other type leaves TipoDevuelto and both response fields as a previous
-        ' call left them, because nothing resets them.
+        ' recognised. Any other type leaves TipoDevuelto empty.
         ct = WebClient.ResponseHeaders("Content-Type")
+        msTipoDevuelto = ""
 
         'TIPO PDF
         If (ct = "application/pdf") Then
@@ -180,14 +180,15 @@ Public Class RemotePost
         Dim ct As String
         ct = WebClient.ResponseHeaders("Content-Type")
 
-        ' For any other Content-Type, msRespuestaPostString keeps its earlier value, and that
-        ' earlier value is what gets parsed below.
+        ' A UTF-8 reply is decoded as UTF-8; the listed types and any other as ISO-8859-15.
         If (ct = "text/xml;charset=ISO-8859-1") OrElse
            (ct = "text/xml; charset=iso-8859-15") OrElse
            (ct = "text/html") OrElse
            (ct = "text/html; charset=iso-8859-15") OrElse
            (ct = "text/xml; charset=ISO-8859-1") OrElse
            (ct = "text/xml; charset=UTF-8") Then
+            msRespuestaPostString = If(ct = "text/xml; charset=UTF-8", System.Text.Encoding.UTF8, System.Text.Encoding.GetEncoding("iso-8859-15")).GetString(EF)
+        Else
             msRespuestaPostString = System.Text.Encoding.GetEncoding("iso-8859-15").GetString(EF)
         End If
 

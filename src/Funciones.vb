@@ -99,9 +99,10 @@ Module Funciones
             strResult = psHtmlToParse
 
         Else
-            ' Reads tags E00 to E<piLimiteError> inclusive, in order, one message per line. The
-            ' default covers E00 to E99, which is 100 tags, and each of them must be present.
+            ' Reads tags E00 to E<piLimiteError> inclusive, in order, one message per line, up to
+            ' the first tag missing. The default covers E00 to E99, which is 100 tags.
             For iIri As Integer = 0 To piLimiteError
+                If psHtmlToParse.IndexOf("<E" & Format(iIri, "00") & ">") = -1 Then Exit For
                 iIndex = psHtmlToParse.IndexOf("<E" & Format(iIri, "00") & ">")
                 strTmp = psHtmlToParse.Substring(iIndex + 5)
                 iLargo = strTmp.IndexOf("</E" & Format(iIri, "00") & ">")
@@ -175,6 +176,7 @@ Module Funciones
             ' line.
             strResult = "ERROR#"
             For iIri As Integer = 0 To 99
+                If psHtmlToParse.IndexOf("<E" & Format(iIri, "00") & ">") = -1 Then Exit For
                 iIndex = psHtmlToParse.IndexOf("<E" & Format(iIri, "00") & ">") + 5
                 strTmp = psHtmlToParse.Substring(iIndex)
                 iLargo = strTmp.IndexOf("</E" & Format(iIri, "00") & ">")
@@ -279,10 +281,12 @@ Module Funciones
         End If
         EscribirLog("Certificado encontrado: " & objCertificatesCollection.Item(0).Subject)
         objCertificate = objCertificatesCollection.Item(0)
-        ' Returns the O= value up to the next comma. For example, "CN=X, O=EMPRESA, C=ES" gives
-        ' "EMPRESA". A comma must follow the O= value.
+        ' Returns the O= value up to the next comma or the end. For example, "CN=X, O=EMPRESA, C=ES"
+        ' gives "EMPRESA". A subject without O=, as on a personal certificate, gives its CN.
+        If objCertificate.Subject.IndexOf("O=") = -1 Then Return objCertificate.GetNameInfo(X509NameType.SimpleName, False)
         iPos = objCertificate.Subject.IndexOf("O=") + 2
         iFin = objCertificate.Subject.IndexOf(",", iPos)
+        If iFin = -1 Then iFin = objCertificate.Subject.Length
         Return objCertificate.Subject.Substring(iPos, iFin - iPos)
 
     End Function

@@ -100,9 +100,16 @@ Module Informativas
 
         lo_RemotePost = New RemotePost
 
-        objReader = New System.IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
-        ' Removing CRLF joins all records into one FIC value. Bare LF characters are kept.
-        lsFic = objReader.ReadToEnd().Replace(vbCrLf, "")
+        Try
+            objReader = New System.IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
+            ' Removing CRLF joins all records into one FIC value. Bare LF characters are kept.
+            lsFic = objReader.ReadToEnd().Replace(vbCrLf, "")
+            objReader.Close()
+        Catch exc As Exception
+            EscribirLog("Fichero:" & psFicheroValidar)
+            EscribirLog(exc.ToString())
+            Environment.Exit(-1)
+        End Try
 
         lo_RemotePost.Url = lsURL
         ' HID is sent only for 2017 and earlier; 2018 requests carry no HID.
@@ -236,8 +243,15 @@ Module Informativas
         End Select
 
         lo_RemotePost = New RemotePost
-        objReader = New System.IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
-        lsFic = objReader.ReadToEnd().Replace(vbCrLf, "")
+        Try
+            objReader = New System.IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
+            lsFic = objReader.ReadToEnd().Replace(vbCrLf, "")
+            objReader.Close()
+        Catch exc As Exception
+            EscribirLog("Fichero:" & psFicheroValidar)
+            EscribirLog(exc.ToString())
+            Environment.Exit(-1)
+        End Try
 
         lo_RemotePost.Url = lsURL
 
@@ -301,6 +315,7 @@ Module Informativas
         Try
             objReader = New System.IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             lsFic = objReader.ReadToEnd().Replace(vbCrLf, "")
+            objReader.Close()
         Catch exc As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(exc.ToString())
@@ -327,6 +342,7 @@ Module Informativas
             lo_RemotePost.AddParamEncoded("FIR", "FirmaBasica")
             lo_RemotePost.AddParamEncoded("IDI", "ES")
             lo_RemotePost.AddParamEncoded("F01", lsFic)
+            objReader.Close()
         Catch exc As Exception
             EscribirLog("Fichero:" & psFicheroParam)
             EscribirLog(exc.ToString())
@@ -473,7 +489,9 @@ Module Informativas
             For i = 0 To 99
 
                 ' Format(i, "00") gives two digits, e.g. i = 7 gives "<E07>", so +5 skips that
-                ' five-character tag. Each error text ends with CRLF.
+                ' five-character tag. Each error text ends with CRLF, and the first missing tag
+                ' ends the list.
+                If psHtmlToParse.IndexOf("<E" & Format(i, "00") & ">") = -1 Then Exit For
                 liPosC = psHtmlToParse.IndexOf("<E" & Format(i, "00") & ">") + 5
                 lsHTMLAuxParse = psHtmlToParse.Substring(liPosC)
                 liPosF = lsHTMLAuxParse.IndexOf("</E" & Format(i, "00") & ">")
@@ -628,7 +646,17 @@ Module Informativas
         Dim licaracProcesar As Double
 
         'Calculamos los bloques....
-        licaracProcesar = System.IO.File.ReadAllLines(psFicheroValidar).Length() - 1
+        Try
+            licaracProcesar = System.IO.File.ReadAllLines(psFicheroValidar).Length() - 1
+        Catch exc As Exception
+            EscribirLog("Fichero:" & psFicheroValidar)
+            EscribirLog(exc.ToString())
+            If psSerieCert = "" Then
+                Environment.Exit(-1)
+            Else
+                Exit Sub
+            End If
+        End Try
 
         licontBloques = licaracProcesar / 40000
 
@@ -638,7 +666,7 @@ Module Informativas
             Case Is <= 1
                 lo_SecureWebClient.Headers.Set("NUMBLOQUES", "1")
             Case Else  'En caso de que el pentium pudiera con mas bloques...
-                lo_SecureWebClient.Headers.Set("NUMBLOQUES", Int16.Parse(licontBloques).ToString())
+                lo_SecureWebClient.Headers.Set("NUMBLOQUES", Math.Ceiling(licontBloques).ToString())
         End Select
 
         lo_SecureWebClient.Headers.Set("CODIFICACION", "ISO8859-1")
@@ -655,16 +683,73 @@ Module Informativas
 
         ' The opening request carries the first record and the declaration headers. Its response
         ' supplies IDENVIO and SIGBLOQUE, which every later request depends on.
-        lsRespuesta = lo_SecureWebClient.UploadString(gsUrl, "POST", lsRecord)
+        Try
+            lsRespuesta = lo_SecureWebClient.UploadString(gsUrl, "POST", lsRecord)
 
-        lsCodigo = lo_SecureWebClient.ResponseHeaders("CODIGO")
-        lsMensaje = lo_SecureWebClient.ResponseHeaders("MENSAJE")
-        ' A CODIGO other than "0" is written to the error file as "code - message" and stops the
-        ' submission.
-        If lsCodigo <> "0" Then
-            Dim lsError As String
-            lsError = lsCodigo & " - " & lsMensaje
-            GuardaFicheroError(lsError, Path.GetDirectoryName(psFicheroValidar), Path.GetFileNameWithoutExtension(psFicheroValidar))
+            lsCodigo = lo_SecureWebClient.ResponseHeaders("CODIGO")
+            lsMensaje = lo_SecureWebClient.ResponseHeaders("MENSAJE")
+            ' A CODIGO other than "0" is written to the error file as "code - message" and stops the
+            ' submission.
+            If lsCodigo <> "0" Then
+                Dim lsError As String
+                lsError = lsCodigo & " - " & lsMensaje
+                GuardaFicheroError(lsError, Path.GetDirectoryName(psFicheroValidar), Path.GetFileNameWithoutExtension(psFicheroValidar))
+                lo_ReaderEnvio.Close()
+                lo_SecureWebClient.Dispose()
+                If psSerieCert <> "" Then
+                    Exit Sub
+                Else
+                    Environment.Exit(-1)
+                End If
+            End If
+
+            lsIDEnvio = lo_SecureWebClient.ResponseHeaders("IDENVIO")
+            lsEstado = lo_SecureWebClient.ResponseHeaders("ESTADO")
+            lsSigBloque = lo_SecureWebClient.ResponseHeaders("SIGBLOQUE")
+
+            'Ahora enviamos los datos
+            lo_SecureWebClient.Headers.Clear()
+            lo_SecureWebClient.Headers.Set("Content-Type", "text/plain")
+            lo_SecureWebClient.Headers.Set("IDENVIO", lsIDEnvio)
+            lo_SecureWebClient.Headers.Set("NUMBLOQUE", lsSigBloque)
+            lo_SecureWebClient.Headers.Set("CODIFICACION", "ISO8859-1")
+
+            'Enviamos el bloque
+            lsContenido = ""
+            ' All remaining lines are joined with no separator and uploaded in a single request, under
+            ' the block number the server returned in SIGBLOQUE.
+            While Not lo_ReaderEnvio.EndOfStream
+                lsContenidoMas = lo_ReaderEnvio.ReadLine()
+                lsContenido = lsContenido + lsContenidoMas
+            End While
+            lo_ReaderEnvio.Close()
+
+            If psServidores = "REAL" Then
+                gsUrl = gsUrlEnvDat
+            Else
+                gsUrl = gsUrlEnvDatT
+            End If
+
+            lsRespuesta = lo_SecureWebClient.UploadString(gsUrl, "POST", lsContenido)
+            lsCodigo = lo_SecureWebClient.ResponseHeaders("CODIGO")
+            lsMensaje = lo_SecureWebClient.ResponseHeaders("MENSAJE")
+            lsEstado = lo_SecureWebClient.ResponseHeaders("ESTADO")
+            ' This is an error only when both hold: CODIGO is not "0" and ESTADO is not "FINALIZADO".
+            ' A FINALIZADO state with a non-zero code goes on to confirmation.
+            If lsCodigo <> "0" And lsEstado <> "FINALIZADO" Then
+                Dim lsError As String
+                lsError = lsCodigo & " - " & lsMensaje
+                GuardaFicheroError(lsError, Path.GetDirectoryName(psFicheroValidar), Path.GetFileNameWithoutExtension(psFicheroValidar))
+                lo_ReaderEnvio.Close()
+                lo_SecureWebClient.Dispose()
+                If psSerieCert <> "" Then
+                    Exit Sub
+                Else
+                    Environment.Exit(-1)
+                End If
+            End If
+        Catch exc As Exception
+            EscribirLog(exc.ToString())
             lo_ReaderEnvio.Close()
             lo_SecureWebClient.Dispose()
             If psSerieCert <> "" Then
@@ -672,52 +757,7 @@ Module Informativas
             Else
                 Environment.Exit(-1)
             End If
-        End If
-
-        lsIDEnvio = lo_SecureWebClient.ResponseHeaders("IDENVIO")
-        lsEstado = lo_SecureWebClient.ResponseHeaders("ESTADO")
-        lsSigBloque = lo_SecureWebClient.ResponseHeaders("SIGBLOQUE")
-
-        'Ahora enviamos los datos
-        lo_SecureWebClient.Headers.Clear()
-        lo_SecureWebClient.Headers.Set("Content-Type", "text/plain")
-        lo_SecureWebClient.Headers.Set("IDENVIO", lsIDEnvio)
-        lo_SecureWebClient.Headers.Set("NUMBLOQUE", lsSigBloque)
-        lo_SecureWebClient.Headers.Set("CODIFICACION", "ISO8859-1")
-
-        'Enviamos el bloque
-        lsContenido = ""
-        ' All remaining lines are joined with no separator and uploaded in a single request, under
-        ' the block number the server returned in SIGBLOQUE.
-        While Not lo_ReaderEnvio.EndOfStream
-            lsContenidoMas = lo_ReaderEnvio.ReadLine()
-            lsContenido = lsContenido + lsContenidoMas
-        End While
-
-        If psServidores = "REAL" Then
-            gsUrl = gsUrlEnvDat
-        Else
-            gsUrl = gsUrlEnvDatT
-        End If
-
-        lsRespuesta = lo_SecureWebClient.UploadString(gsUrl, "POST", lsContenido)
-        lsCodigo = lo_SecureWebClient.ResponseHeaders("CODIGO")
-        lsMensaje = lo_SecureWebClient.ResponseHeaders("MENSAJE")
-        lsEstado = lo_SecureWebClient.ResponseHeaders("ESTADO")
-        ' This is an error only when both hold: CODIGO is not "0" and ESTADO is not "FINALIZADO".
-        ' A FINALIZADO state with a non-zero code goes on to confirmation.
-        If lsCodigo <> "0" And lsEstado <> "FINALIZADO" Then
-            Dim lsError As String
-            lsError = lsCodigo & " - " & lsMensaje
-            GuardaFicheroError(lsError, Path.GetDirectoryName(psFicheroValidar), Path.GetFileNameWithoutExtension(psFicheroValidar))
-            lo_ReaderEnvio.Close()
-            lo_SecureWebClient.Dispose()
-            If psSerieCert <> "" Then
-                Exit Sub
-            Else
-                Environment.Exit(-1)
-            End If
-        End If
+        End Try
 
         ' The dialog comes after the data upload and before the signing request, so cancelling
         ' here sends no FIRNIF or FIR headers.
@@ -785,7 +825,7 @@ Module Informativas
                 ' Any value other than "REAL" downloads from the test host.
                 lsURL += If(psServidores = "REAL", "www1.agenciatributaria.gob.es", "www6.aeat.es")
 
-                lo_DownloadPost.Url = lsURL & "/wlpl/inwinvoc/es.aeat.dit.adu.eeca.catalogo.VisualizaSc?COMPLETA=SI&ORIGEN=D&CSV=" & lsCSV
+                lo_DownloadPost.Url = lsURL & "/wlpl/inwinvoc/es.aeat.dit.adu.eeca.catalogo.vis.VisualizaSc?COMPLETA=SI&ORIGEN=D&CSV=" & lsCSV
 
                 lo_DownloadPost.PostWithCert_DownloadPDF(lsFirNif, "")
 

@@ -25,10 +25,18 @@ Module Modelo115
         Dim loStreamFic As StreamReader
 
         'Preparamos el fichero
-        loStreamFic = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
-        ' Only CR+LF pairs are removed, so the return is sent as one unbroken string and a lone LF
-        ' stays in the text. The file is decoded as ISO-8859-15, not the platform default.
-        Dim lsFicheroEntrada As String = loStreamFic.ReadToEnd().Replace(Chr(13) & Chr(10), "")
+        Dim lsFicheroEntrada As String = ""
+        Try
+            loStreamFic = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
+            ' Only CR+LF pairs are removed, so the return is sent as one unbroken string and a lone LF
+            ' stays in the text. The file is decoded as ISO-8859-15, not the platform default.
+            lsFicheroEntrada = loStreamFic.ReadToEnd().Replace(Chr(13) & Chr(10), "")
+            loStreamFic.Close()
+        Catch ex As Exception
+            EscribirLog("Fichero:" & psFicheroValidar)
+            EscribirLog(ex.ToString())
+            Environment.Exit(-1)
+        End Try
         Dim lsErrores As String
 
         ' Validation always goes to this host; there is no TEST or REAL choice here.
@@ -44,8 +52,7 @@ Module Modelo115
         loMyRemotePost.AddParamEncoded("EJF", CStr(psAnoFiscal))
         loMyRemotePost.AddParamEncoded("MOD", "115")
 
-        ' Only the post and the handling of its reply are guarded. A missing or unreadable input
-        ' file throws before this point and reaches the caller without being logged.
+        ' A missing or unreadable input file was logged above and ended the process with -1.
         Try
             Call loMyRemotePost.Post()
 
@@ -110,6 +117,7 @@ Module Modelo115
         Try
             loStreamFic = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             lsFicheroEntrada = loStreamFic.ReadToEnd().Replace(Chr(13) & Chr(10), "")
+            loStreamFic.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString())
@@ -147,6 +155,7 @@ Module Modelo115
             loMyRemotePost.AddParamEncoded("NRC", loStreamFicParam.ReadLine())
             loMyRemotePost.AddParamEncoded("IDI", "ES")
             loMyRemotePost.AddParamEncoded("F01", lsFicheroEntrada)
+            loStreamFicParam.Close()
 
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroParam)

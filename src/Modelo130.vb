@@ -25,6 +25,7 @@ Module Modelo130
             ' Only CR+LF pairs are removed, so the return reaches the server as one line; a lone
             ' CR or LF stays in the data.
             sQuery = oSR.ReadToEnd.Replace(Chr(13) & Chr(10), "")
+            oSR.Close()
 
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
@@ -102,6 +103,7 @@ Module Modelo130
             oSR = New System.IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
 
             sFicheroPresentar = oSR.ReadToEnd.Replace(Chr(13) & Chr(10), "")
+            oSR.Close()
 
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
@@ -134,6 +136,7 @@ Module Modelo130
 
             oRemotePost.AddParamEncoded("F01", sFicheroPresentar)
             oRemotePost.AddParamEncoded("NRC", oSR.ReadLine)
+            oSR.Close()
 
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroParam)

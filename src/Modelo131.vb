@@ -25,6 +25,7 @@ Module Modelo131
             ' Dropping CR+LF pairs sends the return as a single line; lone CR or LF characters are
             ' kept.
             sQuery = oSR.ReadToEnd.Replace(Chr(13) & Chr(10), "")
+            oSR.Close()
 
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
@@ -104,6 +105,7 @@ Module Modelo131
             oSR = New System.IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
 
             sFicheroPresentar = oSR.ReadToEnd.Replace(Chr(13) & Chr(10), "")
+            oSR.Close()
 
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
@@ -142,6 +144,7 @@ Module Modelo131
             oRemotePost.AddParamEncoded("F01", sFicheroPresentar)
 
             oRemotePost.AddParamEncoded("FIR", "FirmaBasica")
+            oSR.Close()
 
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroParam)

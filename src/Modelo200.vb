@@ -20,10 +20,19 @@ Module Modelo200
 
         Dim sMensajeError As String
         Dim rpParams As New RemotePost
-        Dim srFichero As New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
-        ' The file is read as ISO-8859-15 and every CRLF pair is removed, so the whole return is
-        ' posted as one unbroken string. A lone LF would stay in the content.
-        Dim sContenidoFichero As String = srFichero.ReadToEnd.Replace(vbCrLf, "")
+        Dim srFichero As StreamReader
+        Dim sContenidoFichero As String = ""
+        Try
+            srFichero = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
+            ' The file is read as ISO-8859-15 and every CRLF pair is removed, so the whole return is
+            ' posted as one unbroken string. A lone LF would stay in the content.
+            sContenidoFichero = srFichero.ReadToEnd.Replace(vbCrLf, "")
+            srFichero.Close()
+        Catch ex As Exception
+            EscribirLog("Fichero:" & psFicheroValidar)
+            EscribirLog(ex.ToString)
+            Environment.Exit(-1)
+        End Try
 
         ' ************************************************************************
         ' Validamos el fichero de la decalraccion
@@ -160,6 +169,7 @@ Module Modelo200
         Try
             srFichero = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sContenidoFichero = srFichero.ReadToEnd.Replace(vbCrLf, "")
+            srFichero.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -192,6 +202,7 @@ Module Modelo200
             rpParams.AddParamEncoded(theParamName:="IDI", theParamValue:="ES")
             rpParams.AddParamEncoded(theParamName:="F01", theParamValue:=sContenidoFichero)
             rpParams.AddParamEncoded(theParamName:="FIR", theParamValue:="FirmaBasica")
+            srFicheroParam.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroParam)
             EscribirLog(ex.ToString)

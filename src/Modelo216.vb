@@ -37,6 +37,7 @@ Module Modelo216
             ' The return is read as ISO-8859-15 with CRLF pairs removed, so it is posted as a
             ' single string.
             sContenidoFichero = srFichero.ReadToEnd.Replace(vbCrLf, "")
+            srFichero.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -109,6 +110,7 @@ Module Modelo216
                     rpParams.AddParamEncoded(theParamName:="FIR", theParamValue:="FirmaBasica")
 
             End Select
+            srFicheroParam.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroParam)
             EscribirLog(ex.ToString)

@@ -81,6 +81,7 @@ Module Modelo303
         Try
             Dim sr1 As New IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sFicheroCarga = sr1.ReadToEnd.Replace(vbCrLf, "")
+            sr1.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -112,6 +113,7 @@ Module Modelo303
             oPost.AddParamEncoded("F01", sFicheroCarga)
 
             oPost.AddParamEncoded("FIR", "FirmaBasica")
+            sr.Close()
 
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroParam)

@@ -27,6 +27,7 @@ Module Modelo308
             ' string.
             Dim sr1 As New IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sFicheroCarga = sr1.ReadToEnd.Replace(vbCrLf, "")
+            sr1.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -95,6 +96,7 @@ Module Modelo308
                     oPost.AddParamEncoded("IDI", "ES")
                     oPost.AddParamEncoded("F01", sFicheroCarga)
             End Select
+            sr.Close()
 
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroParam)

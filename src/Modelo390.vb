@@ -67,6 +67,7 @@ Module Modelo390
         Try
             Dim sr1 As New IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             sFicheroCarga = sr1.ReadToEnd.Replace(vbCrLf, "")
+            sr1.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -97,6 +98,7 @@ Module Modelo390
             oPost.AddParamEncoded("F01", sFicheroCarga)
 
             oPost.AddParamEncoded("FIR", "FirmaBasica")
+            sr.Close()
 
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroParam)

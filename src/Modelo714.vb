@@ -69,6 +69,7 @@ Module Modelo714
         Try
             mrFicheroEntrada = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             msFichero = mrFicheroEntrada.ReadToEnd.Replace(vbCrLf, "")
+            mrFicheroEntrada.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(ex.ToString)
@@ -94,6 +95,7 @@ Module Modelo714
             miRemote.AddParamEncoded("IDI", "ES")
             miRemote.AddParamEncoded("F01", msFichero)
             miRemote.AddParamEncoded("FIR", "FirmaBasica")
+            mrFicheroEntrada.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroParam)
             EscribirLog(ex.ToString)

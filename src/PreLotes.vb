@@ -79,6 +79,7 @@ Module PreLotes
                             Informativas.PresentarTGVI(partes(1), partes(2), partes(3), msNSerieCertPresentador)
                     End Select
                 Loop Until sr.EndOfStream
+                sr.Close()
             Else
                 EscribirLog("ERROR: Se canceló la confirmación de presentación masiva inicial")
                 ' Exit code -3 tells a cancelled confirmation apart from a failure, which exits

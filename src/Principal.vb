@@ -326,11 +326,12 @@ Module Principal
                     EscribirLog("RATDOM - Arranque fallido. Demasiados parámetros")
                     Environment.Exit(-1)
                 End If
-                ' Exceptions are only logged here, so a failed RATDOM still reaches Exit(0).
+                ' An exception is logged and ends the run with -1.
                 Try
                     Modelo100.RatificacionDomicilio(CInt(laArgumentos(2)), laArgumentos(3), laArgumentos(4), laArgumentos(5), laArgumentos(6), Boolean.Parse(laArgumentos(7)))
                 Catch ex As Exception
                     EscribirLog(ex.ToString())
+                    Environment.Exit(-1)
                 End Try
 
             ' An unrecognised action exits with -1 before any module is called.

@@ -100,8 +100,8 @@ def pdf(lineas):
 
 
 def errores_e(mensajes):
-    """The messages as <E00>...<E99>: all hundred tags, empty after the last message."""
-    return '<html><body>' + ''.join('<E%02d>%s</E%02d>' % (i, mensajes[i] if i < len(mensajes) else '', i) for i in range(100)) + '</body></html>'
+    """The messages as <E00>, <E01>...: one tag per message."""
+    return '<html><body>' + ''.join('<E%02d>%s</E%02d>' % (i, m, i) for i, m in enumerate(mensajes)) + '</body></html>'
 
 
 def registrar(nif, modelo, ejercicio, **mas):
@@ -171,7 +171,7 @@ class Agencia(BaseHTTPRequestHandler):
                   ([] if c else ['La declaración presentada no tiene una cabecera válida'])
         if errores:
             return self.responder(HTML, errores_e(errores))
-        p = registrar(nif, c[0], c[1])
+        p = registrar(nif, c[0], c[1], firmante=self.campos.get('FIRNOMBRE') or self.campos.get('FIRNOM', ''))
         self.responder(HTML, '<html><body><CEL>%s</CEL><FEC>%s</FEC><HOR>%s</HOR><REG>%015d</REG><JUS>%s%015d</JUS></body></html>'
                        % (p['csv'], p['fecha'], p['hora'], p['numero'], c[0], p['numero']))
 
@@ -179,7 +179,7 @@ class Agencia(BaseHTTPRequestHandler):
         p = PRESENTACIONES.get(self.campos.get('CSV', ''))
         if not p or not self.certificado(p['nif']):
             return self.responder(HTML, '<html><body>No existe ningún justificante con ese CSV para este certificado</body></html>')
-        self.responder('application/pdf', pdf(['JUSTIFICANTE DE PRESENTACION', f'NIF del presentador: {p["nif"]}', f'Modelo: {p["modelo"]}',
+        self.responder('application/pdf', pdf(['JUSTIFICANTE DE PRESENTACION', f'NIF del presentador: {p["nif"]}', f'Firmante: {p.get("firmante", "")}', f'Modelo: {p["modelo"]}',
                                                f'Ejercicio: {p["ejercicio"]}', f'Fecha: {p["fecha"]} {p["hora"]}', f'CSV: {p["csv"]}']
                                               + ([f'Registros: {p["registros"]}'] if 'registros' in p else [])))
 
@@ -236,7 +236,7 @@ class Agencia(BaseHTTPRequestHandler):
         reference) the taxpayer's surname and hashed reference."""
         if not c:
             return f'No constan datos fiscales del NIF {nif}'
-        galletas = dict(p.strip().split('=', 1) for p in re.split('[;,]', self.headers.get('Cookie', '')) if '=' in p)
+        galletas = dict(p.strip().split('=', 1) for p in self.headers.get('Cookie', '').split(';') if '=' in p)
         sesion = SESIONES.get((galletas.get('REFRENTA'), galletas.get('REFRENTAV'))) or SESIONES.get((galletas.get('PIN24H'), galletas.get('PIN24V')))
         if self.certificado(c['nif'], c.get('asesor')) or sesion == c['nif'] or \
                 (coincide(self.campos.get('ape'), c) and self.campos.get('refRenta') == sha512(c.get('referencia', '-'))):
@@ -304,7 +304,7 @@ class Agencia(BaseHTTPRequestHandler):
 RUTAS = [
     (r'/(ServVali|zi22zilk0022|vistaprevia)$', Agencia.validar),
     (r'/PresBasica$', Agencia.presentar),
-    (r'VisualizaSc$', Agencia.justificante),
+    (r'/es\.aeat\.dit\.adu\.eeca\.catalogo\.vis\.VisualizaSc$', Agencia.justificante),
     (r'/TGVI-JDIT/IniEnv$', Agencia.iniciar_envio),
     (r'/TGVI-JDIT/EnvDat$', Agencia.enviar_datos),
     (r'/TGVI-JDIT/PresEnv$', Agencia.presentar_envio),

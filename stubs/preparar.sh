@@ -25,7 +25,7 @@ cd "$ESTADO"
 if [ ! -f ca.crt ]; then
     openssl genpkey -quiet -algorithm RSA -out ca.key
     openssl req -x509 -new -key ca.key -days 3650 -out ca.crt -subj "/C=ES/O=AEATCom pruebas/CN=AEATCom CA de pruebas $(date +%Y%m%d%H%M%S)"
-    rm -f servidor.crt presentador.pfx contribuyente.pfx
+    rm -f servidor.crt presentador.pfx persona.pfx
 fi
 if [ ! -f servidor.crt ]; then
     san=$(for h in $HOSTS; do printf 'DNS:%s,' "$h"; done)
@@ -34,14 +34,14 @@ if [ ! -f servidor.crt ]; then
     printf 'subjectAltName=%s\n' "${san%,}" > servidor.ext
     openssl x509 -req -in servidor.csr -CA ca.crt -CAkey ca.key -CAcreateserial -days 3650 -out servidor.crt -extfile servidor.ext
 fi
-# The presenter (a company, O= its name) and a taxpayer of contribuyentes.json.
-for c in "presentador B12345674 ASESORIA PRUEBAS SL" "contribuyente 12345678Z GARCIA LOPEZ JUAN"; do
+# The presenter (a company, O= its name) and a taxpayer of contribuyentes.json (a person, no O=).
+for c in "presentador B12345674 ASESORIA PRUEBAS SL" "persona 12345678Z GARCIA LOPEZ JUAN"; do
     set -- $c
     fichero=$1 nif=$2
     shift 2
     if [ ! -f "$fichero.pfx" ]; then
         openssl genpkey -quiet -algorithm RSA -out "$fichero.key"
-        openssl req -new -key "$fichero.key" -out "$fichero.csr" -subj "/C=ES/O=$*/CN=$nif $*"
+        openssl req -new -key "$fichero.key" -out "$fichero.csr" -subj "/C=ES$([ "$fichero" = persona ] || echo "/O=$*")/CN=$nif $*"
         printf 'extendedKeyUsage=clientAuth\n' > cliente.ext
         openssl x509 -req -in "$fichero.csr" -CA ca.crt -CAkey ca.key -CAcreateserial -days 3650 -out "$fichero.crt" -extfile cliente.ext
         openssl x509 -in "$fichero.crt" -noout -serial | cut -d= -f2 > "$fichero.serial"

@@ -32,6 +32,14 @@ Public Class Autoliquidaciones
         Presentar("100", 2024, True, "NRC1")
     End Sub
 
+    ''' <summary>A person files with a personal certificate, whose subject has no O=: the signer is its CN.</summary>
+    <Fact> Sub PresentadorPersona()
+        Dim d = NuevaCarpeta()
+        Dim p = Escribir(d, "par.txt", "12345678Z", "12345678Z", "GARCIA LOPEZ JUAN", "NRC1")
+        Assert.Equal(0, Ejecutar(d, Firmar, "PRE100", "2024", p, Autoliquidacion(d, "100", "100", 2024), "TEST"))
+        AssertPdf(d, "PRE_100", "Firmante: 12345678Z GARCIA LOPEZ JUAN")
+    End Sub
+
     <Fact> Sub VAL111()
         Validar("111", 2024)
     End Sub
@@ -141,12 +149,17 @@ Public Class Autoliquidaciones
         Assert.False(File.Exists(Path.Combine(d, "VAL_115.pdf")))
     End Sub
 
+    ''' <summary>The agency answers with one error tag; each model's own parser reads it.</summary>
     <Fact> Sub PresentacionRechazada()
-        Dim d = NuevaCarpeta()
-        Dim f = Escribir(d, "130.dec", "DECLARACION SIN CABECERA")
-        Assert.Equal(-1, Ejecutar(d, Firmar, "PRE130", Parametros(d, ""), f, "TEST"))
-        Assert.StartsWith("La declaración presentada no tiene una cabecera válida", Leer(d, "130.txt"))
-        Assert.False(File.Exists(Path.Combine(d, "130.out")))
+        For Each m In {"130", "100", "111", "309", "322", "353"}
+            Dim d = NuevaCarpeta()
+            Dim f = Escribir(d, m & ".dec", "DECLARACION SIN CABECERA")
+            Dim ano = If(m = "111" OrElse m = "130" OrElse m = "322", Nothing, "2024")
+            Dim argumentos = {"PRE" & m, ano, Parametros(d, ""), f, "TEST"}.Where(Function(a) a IsNot Nothing).ToArray()
+            Assert.Equal(-1, Ejecutar(d, Firmar, argumentos))
+            Assert.StartsWith("La declaración presentada no tiene una cabecera válida", Leer(d, m & ".txt"))
+            Assert.False(File.Exists(Path.Combine(d, m & ".out")))
+        Next
     End Sub
 
     <Fact> Sub ConfirmacionCancelada()
@@ -162,6 +175,14 @@ Public Class Autoliquidaciones
         Assert.Contains("Fichero:" & Path.Combine(d, "no.dec"), Log(d))
         Assert.Equal(-1, Ejecutar(d, Nothing, "PRE303", Path.Combine(d, "no.par"), Autoliquidacion(d, "303", "303", 2024), "TEST"))
         Assert.Contains("Fichero:" & Path.Combine(d, "no.par"), Log(d))
+        For Each v In {({"VAL111", "2024"}, ""), ({"VAL115", "2024"}, ""), ({"VAL123", "2024"}, ""), ({"VAL200", "2024"}, "True|TEST"),
+                       ({"VALINF", "2018"}, "190"), ({"IMPINF", "2018"}, "TEST|190"),
+                       ({"PRETGVI", Escribir(d, "tgvi.txt", "347", "2024", Presentador, Presentador, "ASESORIA PRUEBAS SL")}, "TEST")}
+            Dim falta = Path.Combine(d, v.Item1(0) & ".dec")
+            Dim argumentos = v.Item1.Append(falta).Concat(v.Item2.Split("|"c).Where(Function(a) a <> "")).ToArray()
+            Assert.Equal(-1, Ejecutar(d, Nothing, argumentos))
+            Assert.Contains(falta, Log(d))
+        Next
     End Sub
 
     <Fact> Sub SinCertificadoDelPresentador()

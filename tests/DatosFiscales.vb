@@ -31,6 +31,7 @@ Public Class DatosFiscales
 
     <Fact> Sub DFPIN()
         AssertDatos(Descargar(0, "12345678Z", "DFPIN", "2016", "12345678Z", "CLAVE1234", "482", "{dir}", "TEST"), "0DDFF2016", "12345678Z", "INMUEBLE|")
+        AssertDatos(Descargar(0, "87654321X", "DFPIN", "2019", "87654321X", "CLAVE5678", "915", "{dir}", "REAL"), "0DDFF2019", "87654321X", "COMERCIAL DEMO SA")
     End Sub
 
     <Fact> Sub DFSOC()
@@ -51,6 +52,12 @@ Public Class DatosFiscales
     <Fact> Sub PINErroneo()
         Dim d = Descargar(-1, "12345678Z", "DFPIN", "2016", "12345678Z", "CLAVE1234", "999", "{dir}", "REAL")
         Assert.StartsWith("201 - La clave o el PIN no son correctos", Leer(d, "12345678Z.txt"))
+    End Sub
+
+    ''' <summary>DFSOC serves 2019 alone: another year is an error.</summary>
+    <Fact> Sub SociedadOtroEjercicio()
+        Dim d = Descargar(-1, "A58818501", "DFSOC", "2020", Presentador, "A58818501", "{dir}")
+        Assert.Contains("ObtenerDatosFiscales", Log(d))
     End Sub
 
     <Fact> Sub CertificadoSinDatos()

@@ -48,6 +48,22 @@ Public Class Informativas
         Next
     End Sub
 
+    ''' <summary>More than 40000 records take a second block.</summary>
+    <Fact> Sub PRETGVIEnDosBloques()
+        Dim d = NuevaCarpeta()
+        Dim p = Escribir(d, "par.txt", "347", "2024", Presentador, Presentador, "ASESORIA PRUEBAS SL")
+        Dim f = Escribir(d, "347-0A.dec", {"1347" & 2024 & Presentador}.Concat(Enumerable.Repeat("2", 40001)).ToArray())
+        Assert.Equal(0, Ejecutar(d, Firmar, "PRETGVI", p, f, "TEST"))
+        AssertPdf(d, "PRE_347-0A", "Modelo: 347", "Ejercicio: 2024")
+    End Sub
+
+    <Fact> Sub PresentacionRechazada()
+        Dim d = NuevaCarpeta()
+        Dim p = Escribir(d, "par.txt", Presentador, Presentador, "ASESORIA PRUEBAS SL")
+        Assert.Equal(-1, Ejecutar(d, Firmar, "PREINF", p, Escribir(d, "347.dec", "DECLARACION SIN CABECERA"), "TEST"))
+        Assert.StartsWith("La declaración presentada no tiene una cabecera válida", Leer(d, "347.txt"))
+    End Sub
+
     <Fact> Sub TicketRechazado()
         Dim d = NuevaCarpeta()
         Dim p = Escribir(d, "par.txt", "347", "2024", Presentador, Presentador, "ASESORIA PRUEBAS SL")

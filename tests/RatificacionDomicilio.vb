@@ -34,4 +34,11 @@ Public Class RatificacionDomicilio
         Assert.Equal(-5, Ejecutar(d, Nothing, "RATDOM", "2024", Presentador, "11111111H", "NADIE", "TEST", "False"))
         Assert.StartsWith("2-El NIF 11111111H no está identificado", Fichero(d, "11111111H"))
     End Sub
+
+    ''' <summary>A failed check is logged and is no success.</summary>
+    <Fact> Sub AvisoNoBooleano()
+        Dim d = NuevaCarpeta()
+        Assert.Equal(-1, Ejecutar(d, Nothing, "RATDOM", "2024", Presentador, "12345678Z", "GARCIA", "TEST", "Si"))
+        Assert.Contains("FormatException", Log(d))
+    End Sub
 End Class
