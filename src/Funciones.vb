@@ -102,8 +102,8 @@ Module Funciones
             ' Reads tags E00 to E<piLimiteError> inclusive, in order, one message per line, up to
             ' the first tag missing. The default covers E00 to E99, which is 100 tags.
             For iIri As Integer = 0 To piLimiteError
-                If psHtmlToParse.IndexOf("<E" & Format(iIri, "00") & ">") = -1 Then Exit For
                 iIndex = psHtmlToParse.IndexOf("<E" & Format(iIri, "00") & ">")
+                If iIndex = -1 Then Exit For
                 strTmp = psHtmlToParse.Substring(iIndex + 5)
                 iLargo = strTmp.IndexOf("</E" & Format(iIri, "00") & ">")
                 strResult &= strTmp.Substring(0, iLargo)
