@@ -489,9 +489,9 @@ Module Modelo111
             End If
         End Try
 
-        ' A value of 1 equals DialogResult.OK, so when gbSaltarConfirmPresentacion is set, the
-        ' dialog is skipped and the submission goes ahead as if confirmed.
-        Dim miReturn As Int32 = 1
+        ' Starting at OK means that when gbSaltarConfirmPresentacion is set, the dialog is skipped
+        ' and the submission goes ahead as if confirmed.
+        Dim miReturn As Int32 = Windows.Forms.DialogResult.OK
         If gbSaltarConfirmPresentacion = False Then
             Dim mfrmConfirm As New ConfirmPresentacion
             mfrmConfirm.Modelo = "111"

@@ -353,9 +353,9 @@ Module Informativas
             End If
         End Try
 
-        ' Starting at 1 (DialogResult.OK) means filing proceeds when gbSaltarConfirmPresentacion
+        ' Starting at DialogResult.OK means filing proceeds when gbSaltarConfirmPresentacion
         ' skips the dialog. Any other dialog result takes the cancel path.
-        Dim lirespConfirm As Integer = 1
+        Dim lirespConfirm As Integer = DialogResult.OK
         If Not gbSaltarConfirmPresentacion Then
             Dim lo_confirm As New ConfirmPresentacion
             lo_confirm.Modelo = "Informativas"
@@ -367,7 +367,7 @@ Module Informativas
             lirespConfirm = lo_confirm.ShowDialog()
         End If
 
-        If lirespConfirm = 1 Then
+        If lirespConfirm = DialogResult.OK Then
             Try
                 If psSerieCert <> "" Then
                     lo_RemotePost.PostWithCert_Modelos(lsFirNIF, psSerieCert)
@@ -761,7 +761,7 @@ Module Informativas
 
         ' The dialog comes after the data upload and before the signing request, so cancelling
         ' here sends no FIRNIF or FIR headers.
-        Dim lirespConfirm As Integer = 1
+        Dim lirespConfirm As Integer = DialogResult.OK
         If Not gbSaltarConfirmPresentacion Then
             Dim lo_confirm As New ConfirmPresentacion
             lo_confirm.Modelo = "Informativas " & li_modelo.ToString
@@ -773,7 +773,7 @@ Module Informativas
         End If
 
 
-        If lirespConfirm = 1 Then
+        If lirespConfirm = DialogResult.OK Then
             Try
                 lo_SecureWebClient.Headers.Clear()
                 lo_SecureWebClient.Headers.Set("Content-Type", "text/plain")

@@ -168,8 +168,8 @@ Module Modelo123
         End Try
 
         'Petición de Confirmación
-        Dim lnPetRes As Integer = 1
-        ' This starts at 1 (DialogResult.OK), so skipping the dialog proceeds as if the user
+        Dim lnPetRes As Integer = DialogResult.OK
+        ' This starts at DialogResult.OK, so skipping the dialog proceeds as if the user
         ' confirmed. Any other dialog result counts as a cancellation.
         If gbSaltarConfirmPresentacion = False Then
             Dim loPet As New ConfirmPresentacion
@@ -181,7 +181,7 @@ Module Modelo123
             lnPetRes = loPet.ShowDialog()
         End If
 
-        If lnPetRes = 1 Then
+        If lnPetRes = DialogResult.OK Then
 
             Try
                 'Ejecutamos el proceso de Presentación -Primer Paso-

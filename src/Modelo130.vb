@@ -147,8 +147,8 @@ Module Modelo130
             Environment.Exit(-1)
         End Try
 
-        ' Starts at 1 (DialogResult.OK), so a skipped dialog sends without asking.
-        iConfirm = 1
+        ' Starts at DialogResult.OK, so a skipped dialog sends without asking.
+        iConfirm = DialogResult.OK
         If Not gbSaltarConfirmPresentacion Then
             Miconfirm = New ConfirmPresentacion
             Miconfirm.Modelo = "130"
@@ -159,7 +159,7 @@ Module Modelo130
             iConfirm = Miconfirm.ShowDialog()
         End If
 
-        If iConfirm = 1 Then
+        If iConfirm = DialogResult.OK Then
             Try
                 If psSerieCert <> "" Then
                     oRemotePost.PostWithCert_Modelos(sNIFPresentador, psSerieCert)

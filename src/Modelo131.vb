@@ -155,8 +155,8 @@ Module Modelo131
             Environment.Exit(-1)
         End Try
 
-        ' 1 equals DialogResult.OK, so skipping confirmation sends straight away.
-        iConfirm = 1
+        ' Starting at DialogResult.OK, skipping confirmation sends straight away.
+        iConfirm = DialogResult.OK
         If Not gbSaltarConfirmPresentacion Then
             Miconfirm = New ConfirmPresentacion
             Miconfirm.Modelo = "131"
@@ -167,7 +167,7 @@ Module Modelo131
             iConfirm = Miconfirm.ShowDialog()
         End If
 
-        If iConfirm = 1 Then
+        If iConfirm = DialogResult.OK Then
             Try
                 If psSerieCert <> "" Then
                     oRemotePost.PostWithCert_Modelos(sNIFPresentador, psSerieCert)

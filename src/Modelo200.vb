@@ -212,9 +212,9 @@ Module Modelo200
             Environment.Exit(-1)
         End Try
 
-        ' This starts at 1, the value of DialogResult.OK, so with gbSaltarConfirmPresentacion set
+        ' This starts at DialogResult.OK, so with gbSaltarConfirmPresentacion set
         ' the submission goes ahead as if the user had confirmed.
-        Dim iAccionConfirmar As Integer = 1
+        Dim iAccionConfirmar As Integer = Windows.Forms.DialogResult.OK
         If Not gbSaltarConfirmPresentacion Then
             ' Despos de realizar todas las inicializaciones y comprobaciones, llamamos a la rutina de confirmacion del usuario
             Dim fmConfirm As New ConfirmPresentacion

@@ -120,9 +120,9 @@ Module Modelo216
             Environment.Exit(-1)
         End Try
 
-        ' 1 is DialogResult.OK, so skipping confirmation through gbSaltarConfirmPresentacion
+        ' Starting at DialogResult.OK, skipping confirmation through gbSaltarConfirmPresentacion
         ' proceeds as if the user had confirmed.
-        Dim iAccionConfirmar As Integer = 1
+        Dim iAccionConfirmar As Integer = Windows.Forms.DialogResult.OK
         If Not gbSaltarConfirmPresentacion Then
             ' Despos de realizar todas las inicializaciones y comprobaciones, llamamos a la rutina de confirmacion del usuario
             Dim fmConfirm As New ConfirmPresentacion

@@ -67,7 +67,7 @@ Module Modelo303
     Sub Presentar(ByVal psFicheroParam As String, psFicheroValidar As String, psServidores As String, Optional ByVal psSerieCert As String = "")
 
         Dim oPost As New RemotePost()
-        Dim iresp As Integer = 1
+        Dim iresp As Integer = DialogResult.OK
 
         ' Matching is exact and case-sensitive; only "TEST" and "REAL" set the filing URL.
         Select Case psServidores
@@ -127,9 +127,9 @@ Module Modelo303
 
         End Try
 
-        ' 1 equals DialogResult.OK, so when confirmation is skipped the filing goes ahead as if
+        ' Starting at DialogResult.OK, when confirmation is skipped the filing goes ahead as if
         ' confirmed.
-        iresp = 1
+        iresp = DialogResult.OK
         If gbSaltarConfirmPresentacion = False Then
             Dim f As New ConfirmPresentacion
 

@@ -11,7 +11,7 @@ Module Modelo308
     Sub Presentar(ByVal piAnoFiscal As Short, ByVal psFicheroParam As String, psFicheroValidar As String, psServidores As String, Optional ByVal psSerieCert As String = "")
 
         Dim oPost As New RemotePost()
-        Dim iresp As Integer = 1
+        Dim iresp As Integer = DialogResult.OK
 
         ' Only the exact strings "TEST" and "REAL" set the filing URL.
         Select Case psServidores
@@ -110,8 +110,8 @@ Module Modelo308
 
         End Try
 
-        ' 1 equals DialogResult.OK, so skipping confirmation proceeds as if confirmed.
-        iresp = 1
+        ' Starting at DialogResult.OK, skipping confirmation proceeds as if confirmed.
+        iresp = DialogResult.OK
         If gbSaltarConfirmPresentacion = False Then
             Dim f As New ConfirmPresentacion
 

@@ -54,7 +54,7 @@ Module Modelo390
     Sub Presentar(ByVal psFicheroParam As String, psFicheroValidar As String, psServidores As String, Optional ByVal psSerieCert As String = "")
 
         Dim oPost As New RemotePost()
-        Dim iresp As Integer = 1
+        Dim iresp As Integer = DialogResult.OK
 
         Select Case psServidores
             Case Is = "TEST"
@@ -112,7 +112,7 @@ Module Modelo390
 
         End Try
 
-        iresp = 1
+        iresp = DialogResult.OK
         If gbSaltarConfirmPresentacion = False Then
             Dim f As New ConfirmPresentacion
 

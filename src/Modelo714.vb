@@ -106,7 +106,7 @@ Module Modelo714
             End If
         End Try
 
-        Dim miReturn As Int32 = 1
+        Dim miReturn As Int32 = Windows.Forms.DialogResult.OK
         If gbSaltarConfirmPresentacion = False Then
             Dim mfrmConfirm As New ConfirmPresentacion
             mfrmConfirm.Modelo = "714"
