@@ -30,7 +30,7 @@ Module Modelo123
             loStreamFic = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
             ' Only CR+LF pairs are removed, so the return is sent as one unbroken string and a lone LF
             ' stays in the text. The file is decoded as ISO-8859-15, not the platform default.
-            lsFicheroEntrada = loStreamFic.ReadToEnd().Replace(Chr(13) & Chr(10), "")
+            lsFicheroEntrada = loStreamFic.ReadToEnd().Replace(vbCrLf, "")
             loStreamFic.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
@@ -116,7 +116,7 @@ Module Modelo123
         Dim lsFicheroEntrada As String = ""
         Try
             loStreamFic = New StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
-            lsFicheroEntrada = loStreamFic.ReadToEnd().Replace(Chr(13) & Chr(10), "")
+            lsFicheroEntrada = loStreamFic.ReadToEnd().Replace(vbCrLf, "")
             loStreamFic.Close()
         Catch ex As Exception
             EscribirLog("Fichero:" & psFicheroValidar)

@@ -24,7 +24,7 @@ Module Modelo130
 
             ' Only CR+LF pairs are removed, so the return reaches the server as one line; a lone
             ' CR or LF stays in the data.
-            sQuery = oSR.ReadToEnd.Replace(Chr(13) & Chr(10), "")
+            sQuery = oSR.ReadToEnd.Replace(vbCrLf, "")
             oSR.Close()
 
         Catch ex As Exception
@@ -102,7 +102,7 @@ Module Modelo130
 
             oSR = New System.IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
 
-            sFicheroPresentar = oSR.ReadToEnd.Replace(Chr(13) & Chr(10), "")
+            sFicheroPresentar = oSR.ReadToEnd.Replace(vbCrLf, "")
             oSR.Close()
 
         Catch ex As Exception

@@ -24,7 +24,7 @@ Module Modelo131
 
             ' Dropping CR+LF pairs sends the return as a single line; lone CR or LF characters are
             ' kept.
-            sQuery = oSR.ReadToEnd.Replace(Chr(13) & Chr(10), "")
+            sQuery = oSR.ReadToEnd.Replace(vbCrLf, "")
             oSR.Close()
 
         Catch ex As Exception
@@ -104,7 +104,7 @@ Module Modelo131
 
             oSR = New System.IO.StreamReader(psFicheroValidar, System.Text.Encoding.GetEncoding("iso-8859-15"))
 
-            sFicheroPresentar = oSR.ReadToEnd.Replace(Chr(13) & Chr(10), "")
+            sFicheroPresentar = oSR.ReadToEnd.Replace(vbCrLf, "")
             oSR.Close()
 
         Catch ex As Exception
