@@ -152,7 +152,7 @@ Module Modelo130
         If Not gbSaltarConfirmPresentacion Then
             Miconfirm = New ConfirmPresentacion
             Miconfirm.Modelo = "130"
-            Miconfirm.Preproduccion = If(psServidores = "TEST", 1, 0)
+            Miconfirm.Preproduccion = (psServidores = "TEST")
             Miconfirm.PresentadorNIF = sNIFPresentador
             Miconfirm.DeclaranteNIF = sNIFDeclarante
             Miconfirm.DeclaranteNombre = sNombreDeclarante

@@ -160,7 +160,7 @@ Module Modelo131
         If Not gbSaltarConfirmPresentacion Then
             Miconfirm = New ConfirmPresentacion
             Miconfirm.Modelo = "131"
-            Miconfirm.Preproduccion = If(psServidores = "TEST", 1, 0)
+            Miconfirm.Preproduccion = (psServidores = "TEST")
             Miconfirm.PresentadorNIF = sNIFPresentador
             Miconfirm.DeclaranteNIF = sNIFDeclarante
             Miconfirm.DeclaranteNombre = sNombreDeclarante

@@ -134,7 +134,7 @@ Module Modelo303
             Dim f As New ConfirmPresentacion
 
             f.Modelo = "303"
-            f.Preproduccion = If(psServidores = "TEST", 1, 0)
+            f.Preproduccion = (psServidores = "TEST")
             f.PresentadorNIF = sFirmante
             f.DeclaranteNIF = sDeclarante
             f.DeclaranteNombre = sDeclaranteNombre

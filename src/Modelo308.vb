@@ -116,7 +116,7 @@ Module Modelo308
             Dim f As New ConfirmPresentacion
 
             f.Modelo = "308"
-            f.Preproduccion = If(psServidores = "TEST", 1, 0)
+            f.Preproduccion = (psServidores = "TEST")
             f.PresentadorNIF = sFirmante
             f.DeclaranteNIF = sDeclarante
             f.DeclaranteNombre = sDeclaranteNombre

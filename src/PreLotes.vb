@@ -39,7 +39,7 @@ Module PreLotes
                 ' line after the filer line.
                 Do
                     cadena = sr.ReadLine
-                    partes = cadena.Split(CChar(";"))
+                    partes = cadena.Split(";"c)
                     ' A code with no Case here, a blank line included, is skipped without any log
                     ' entry.
                     Select Case partes(0)

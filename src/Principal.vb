@@ -41,7 +41,7 @@ Module Principal
                 Select Case laArgumentos(2)
                     ' This compares strings, not numbers. "2015" falls to Case Else and "2017"
                     ' matches, and the order agrees with numbers only for four-digit years.
-                    Case Is >= CStr(2016)
+                    Case Is >= "2016"
                         DatosFiscales.ObtenerDatosFiscalesByRef2016(CInt(laArgumentos(2)), laArgumentos(3), laArgumentos(4), laArgumentos(5), laArgumentos(6), laArgumentos(7))
                     Case Else
                         ' Before 2016 the sixth parameter is allowed by the count check but not
