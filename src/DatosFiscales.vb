@@ -39,7 +39,6 @@ Module DatosFiscales
         Dim oRemotePost As New RemotePost
         Dim sCadRes As String = ""
         Dim sResultado As String
-        Dim sArguments As String
         Dim p As Process
 
         Select Case psAnoFiscal
@@ -53,9 +52,8 @@ Module DatosFiscales
                 ' The .jar is started as the file itself, so it opens through its Windows file
                 ' association.
                 p.StartInfo.FileName = My.Application.Info.DirectoryPath() & "\AEATCOMJ.jar"
-                sArguments = ArgumentoLinea(psApellido)
                 ' Argument order: DFRet, NIF, surname, reference, literal false, directory.
-                p.StartInfo.Arguments = "DFRet " & ArgumentoLinea(psNIF) & " " & sArguments & " " & ArgumentoLinea(psReferencia) & " false " & ArgumentoLinea(psDirectorio)
+                p.StartInfo.Arguments = "DFRet " & ArgumentoLinea(psNIF) & " " & ArgumentoLinea(psApellido) & " " & ArgumentoLinea(psReferencia) & " false " & ArgumentoLinea(psDirectorio)
 
                 EscribirLog(p.StartInfo.FileName & " " & p.StartInfo.Arguments)
 

@@ -255,11 +255,9 @@ Module Funciones
         objStreamWriter.Close()
     End Sub
     Public Sub GuardarFicheroTemporal(ByVal psContenido As String, ByVal psFichero As String)
-        Dim strFichero As String
         Dim objStreamWriter As StreamWriter
 
-        strFichero = psFichero
-        objStreamWriter = New StreamWriter(strFichero, False)
+        objStreamWriter = New StreamWriter(psFichero, False)
         objStreamWriter.AutoFlush = True
         objStreamWriter.Write(psContenido)
         objStreamWriter.Close()

@@ -532,19 +532,18 @@ Public Class SecureWebClient
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function ObtenerCertificado(ByVal lsNIFCIF As String) As X509Certificate
+    Public Function ObtenerCertificado(ByVal psNIFCIF As String) As X509Certificate
 
         Dim store As X509Store = New X509Store(StoreName.My, StoreLocation.CurrentUser)
         store.Open(OpenFlags.ReadOnly)
 
         Dim certificado As X509Certificate2 = New X509Certificate2
-        Dim lsNIF As String = lsNIFCIF
-        ' FindBySubjectName matches any subject containing lsNIF. With validOnly True,
+        ' FindBySubjectName matches any subject containing psNIFCIF. With validOnly True,
         ' certificates that fail chain validation are left out.
-        Dim scollection As X509Certificate2Collection = store.Certificates.Find(X509FindType.FindBySubjectName, lsNIF, True)
+        Dim scollection As X509Certificate2Collection = store.Certificates.Find(X509FindType.FindBySubjectName, psNIFCIF, True)
         If scollection.Count = 0 Then
             EscribirLog("ERROR: No se ha encontrado ningún certificado válido para el NIF/CIF: " & _
-                        lsNIFCIF)
+                        psNIFCIF)
             ' Finding no match ends the process with code -1, unlike a cancelled choice, which
             ' gives -2.
             Environment.Exit(-1)
@@ -558,7 +557,7 @@ Public Class SecureWebClient
         If scollection.Count > 1 Then
             ' With more than one match the user must choose. A single match is taken without
             ' asking.
-            Dim sTextoVentana As String = "Se encontraron varios certificados para el NIF " & lsNIF & ". Seleccione el correspondiente a la persona física."
+            Dim sTextoVentana As String = "Se encontraron varios certificados para el NIF " & psNIFCIF & ". Seleccione el correspondiente a la persona física."
             scollection = X509Certificate2UI.SelectFromCollection(scollection, _
                                                                   "Seguridad de Windows", _
                                                                   sTextoVentana, _
@@ -590,10 +589,9 @@ Public Class SecureWebClient
         store.Open(OpenFlags.ReadOnly)
 
         Dim certificado As X509Certificate2 = New X509Certificate2
-        Dim lsSerialNumber As String = psSerialNumber
         ' The serial number is expected in the hex form GetSerialNumberString produces. Only valid
         ' certificates are considered, and the first match is used.
-        Dim scollection As X509Certificate2Collection = store.Certificates.Find(X509FindType.FindBySerialNumber, lsSerialNumber, True)
+        Dim scollection As X509Certificate2Collection = store.Certificates.Find(X509FindType.FindBySerialNumber, psSerialNumber, True)
         If scollection.Count = 0 Then
             EscribirLog("ERROR: No se ha encontrado ningún certificado válido. Número de serie: " & _
                         psSerialNumber)
