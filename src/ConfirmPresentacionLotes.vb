@@ -56,14 +56,14 @@ Public Class ConfirmPresentacionLotes
         ' Takes the subject's O= value up to the next comma or the end. "CN=A, O=X Y, C=ES" gives
         ' "X Y". A subject without O= gives its CN.
         If myCert.Subject.IndexOf("O=") = -1 Then Return myCert.GetNameInfo(X509NameType.SimpleName, False)
-        Dim itemp As Integer = myCert.Subject.IndexOf("O=") + 2
-        Dim ifin As Integer = myCert.Subject.IndexOf(",", itemp)
+        Dim iInicio As Integer = myCert.Subject.IndexOf("O=") + 2
+        Dim ifin As Integer = myCert.Subject.IndexOf(",", iInicio)
         If ifin = -1 Then ifin = myCert.Subject.Length
-        Return myCert.Subject.Substring(itemp, ifin - itemp)
+        Return myCert.Subject.Substring(iInicio, ifin - iInicio)
 
     End Function
 
-    Private Sub ConfirmPresentacion_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub ConfirmPresentacionLotes_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' PresentadorNIF must be set before the form loads, because the certificate search uses
         ' it.
         lblPresentador.Text = msPresentadorNIF & " - " & ObtenerNombreCertificado()

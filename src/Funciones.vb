@@ -101,11 +101,11 @@ Module Funciones
         Else
             ' Reads tags E00 to E<piLimiteError> inclusive, in order, one message per line, up to
             ' the first tag missing. The default covers E00 to E99, which is 100 tags.
-            For iIri As Integer = 0 To piLimiteError
-                iIndex = psHtmlToParse.IndexOf("<E" & Format(iIri, "00") & ">")
+            For iError As Integer = 0 To piLimiteError
+                iIndex = psHtmlToParse.IndexOf("<E" & Format(iError, "00") & ">")
                 If iIndex = -1 Then Exit For
                 strTmp = psHtmlToParse.Substring(iIndex + 5)
-                iLargo = strTmp.IndexOf("</E" & Format(iIri, "00") & ">")
+                iLargo = strTmp.IndexOf("</E" & Format(iError, "00") & ">")
                 strResult &= strTmp.Substring(0, iLargo)
                 strResult &= vbCrLf
             Next
@@ -175,11 +175,11 @@ Module Funciones
             ' A rejected filing gives "ERROR#" followed by the messages from E00 to E99, one per
             ' line.
             strResult = "ERROR#"
-            For iIri As Integer = 0 To 99
-                If psHtmlToParse.IndexOf("<E" & Format(iIri, "00") & ">") = -1 Then Exit For
-                iIndex = psHtmlToParse.IndexOf("<E" & Format(iIri, "00") & ">") + 5
+            For iError As Integer = 0 To 99
+                If psHtmlToParse.IndexOf("<E" & Format(iError, "00") & ">") = -1 Then Exit For
+                iIndex = psHtmlToParse.IndexOf("<E" & Format(iError, "00") & ">") + 5
                 strTmp = psHtmlToParse.Substring(iIndex)
-                iLargo = strTmp.IndexOf("</E" & Format(iIri, "00") & ">")
+                iLargo = strTmp.IndexOf("</E" & Format(iError, "00") & ">")
                 strResult &= strTmp.Substring(0, iLargo)
                 strResult &= vbCrLf
             Next

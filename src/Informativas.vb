@@ -461,16 +461,16 @@ Module Informativas
         ' A response without "<E00>" is taken as success.
         If psHtmlToParse.IndexOf("<E00>") = -1 Then
 
-            Dim larrErrores As New ArrayList
-            larrErrores.Add("CEL")
-            larrErrores.Add("FEC")
-            larrErrores.Add("HOR")
-            larrErrores.Add("REG")
-            larrErrores.Add("JUS")
+            Dim larrCampos As New ArrayList
+            larrCampos.Add("CEL")
+            larrCampos.Add("FEC")
+            larrCampos.Add("HOR")
+            larrCampos.Add("REG")
+            larrCampos.Add("JUS")
 
             lsHTMLParseRes = "OK#"
 
-            For Each lsElemento In larrErrores
+            For Each lsElemento In larrCampos
 
                 ' The +5 skips an opening tag of three letters plus its angle brackets, e.g.
                 ' "<CEL>". Each of the five tags must appear with its closing tag, or Substring
@@ -643,11 +643,11 @@ Module Informativas
         '				Cuando no se incluye esta cabecera, se supondrá por defecto la codificación ISO8859-1.
 
         Dim licontBloques As Double
-        Dim licaracProcesar As Double
+        Dim liLineasProcesar As Double
 
         'Calculamos los bloques....
         Try
-            licaracProcesar = System.IO.File.ReadAllLines(psFicheroValidar).Length() - 1
+            liLineasProcesar = System.IO.File.ReadAllLines(psFicheroValidar).Length() - 1
         Catch exc As Exception
             EscribirLog("Fichero:" & psFicheroValidar)
             EscribirLog(exc.ToString())
@@ -658,7 +658,7 @@ Module Informativas
             End If
         End Try
 
-        licontBloques = licaracProcesar / 40000
+        licontBloques = liLineasProcesar / 40000
 
         Select Case licontBloques
             Case 0

@@ -83,7 +83,7 @@ Module Modelo130
         Dim oSR As System.IO.StreamReader
         Dim sFicheroPresentar As String
         Dim sNIFPresentador As String, sNIFDeclarante As String, sNombreDeclarante As String
-        Dim sErrores As String
+        Dim sResultado As String
         Dim Miconfirm As ConfirmPresentacion
         Dim iConfirm As Integer
 
@@ -169,13 +169,13 @@ Module Modelo130
 
                 'Analizamos la respuesta del servidor
 
-                sErrores = ParsePresentacion(oRemotePost.RespuestaPostString)
+                sResultado = ParsePresentacion(oRemotePost.RespuestaPostString)
 
                 Dim MisParams() As String
 
                 ' "OK#A|B|C|D|E|" splits into MisParams(1) = "A|B|C|D|E|"; its first field, the
                 ' CEL value, is used below as the CSV.
-                MisParams = sErrores.Split("#")
+                MisParams = sResultado.Split("#")
 
                 If MisParams(0) = "ERROR" Then
                     GuardaFicheroError(MisParams(1), System.IO.Path.GetDirectoryName(psFicheroValidar), System.IO.Path.GetFileNameWithoutExtension(psFicheroValidar))

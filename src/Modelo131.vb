@@ -83,7 +83,7 @@ Module Modelo131
         Dim oSR As System.IO.StreamReader
         Dim sFicheroPresentar As String
         Dim sNIFPresentador As String, sNIFDeclarante As String, sNombreDeclarante As String
-        Dim sErrores As String
+        Dim sResultado As String
         Dim Miconfirm As ConfirmPresentacion
         Dim iConfirm As Integer
 
@@ -177,13 +177,13 @@ Module Modelo131
 
                 'Analizamos la respuesta del servidor
 
-                sErrores = ParsePresentacion(oRemotePost.RespuestaPostString)
+                sResultado = ParsePresentacion(oRemotePost.RespuestaPostString)
 
                 Dim MisParams() As String
 
                 ' For example, "OK#A|B|C|D|E|" yields MisParams(1) = "A|B|C|D|E|", and its first
                 ' field (CEL) becomes the CSV in the receipt URL.
-                MisParams = sErrores.Split("#")
+                MisParams = sResultado.Split("#")
 
                 If MisParams(0) = "ERROR" Then
                     GuardaFicheroError(MisParams(1), System.IO.Path.GetDirectoryName(psFicheroValidar), System.IO.Path.GetFileNameWithoutExtension(psFicheroValidar))

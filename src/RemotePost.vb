@@ -549,9 +549,9 @@ Public Class SecureWebClient
             Environment.Exit(-1)
         End If
 
-        For Each oSertificado As X509Certificate2 In scollection
+        For Each oCertificado As X509Certificate2 In scollection
             EscribirLog("Certificado encontrado: " & _
-                        oSertificado.Subject)
+                        oCertificado.Subject)
         Next
 
         If scollection.Count > 1 Then

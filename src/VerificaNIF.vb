@@ -64,8 +64,8 @@ Module VerificaNIF
             'Se escribe la cabecera
             sw.WriteLine(lsSerialNumber)
 
-            For Each oDatoSalidaSII As wsVerificaNIF.VNifV2SalContribuyente In oSalidas
-                sw.WriteLine(oDatoSalidaSII.Nif & "|" & oDatoSalidaSII.Nombre & "|" & oDatoSalidaSII.Resultado)
+            For Each oDatoSalida As wsVerificaNIF.VNifV2SalContribuyente In oSalidas
+                sw.WriteLine(oDatoSalida.Nif & "|" & oDatoSalida.Nombre & "|" & oDatoSalida.Resultado)
             Next
 
             sw.Close()
