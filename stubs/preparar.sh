@@ -34,13 +34,24 @@ if [ ! -f servidor.crt ]; then
     printf 'subjectAltName=%s\n' "${san%,}" > servidor.ext
     openssl x509 -req -in servidor.csr -CA ca.crt -CAkey ca.key -CAcreateserial -days 3650 -out servidor.crt -extfile servidor.ext
 fi
+# Mono keeps an RSA key's private numbers at fixed widths (d as wide as the modulus, the others half
+# as wide) and hands them to its TLS (btls) as DER: a shorter number gets a leading zero byte that btls
+# refuses, and the certificate is left with no usable private key (SecureChannelFailure). About one
+# key in sixteen is like that, so a client key is made again until its numbers are full width.
+clave_completa() {
+    openssl rsa -in "$1" -traditional -outform DER 2>/dev/null | openssl asn1parse -inform DER 2>/dev/null |
+        awk '/INTEGER/ { n++; b = length($NF) / 2; if (n == 2) w = b
+                         if ((n == 4 && b < w) || (n > 4 && b < w / 2)) corta = 1 }
+             END { exit !(n == 9 && !corta) }'
+}
 # The presenter (a company, O= its name) and a taxpayer of contribuyentes.json (a person, no O=).
 for c in "presentador B12345674 ASESORIA PRUEBAS SL" "persona 12345678Z GARCIA LOPEZ JUAN"; do
     set -- $c
     fichero=$1 nif=$2
     shift 2
-    if [ ! -f "$fichero.pfx" ]; then
+    if [ ! -f "$fichero.pfx" ] || ! clave_completa "$fichero.key"; then
         openssl genpkey -quiet -algorithm RSA -out "$fichero.key"
+        while ! clave_completa "$fichero.key"; do openssl genpkey -quiet -algorithm RSA -out "$fichero.key"; done
         openssl req -new -key "$fichero.key" -out "$fichero.csr" -subj "/C=ES$([ "$fichero" = persona ] || echo "/O=$*")/CN=$nif $*"
         printf 'extendedKeyUsage=clientAuth\n' > cliente.ext
         openssl x509 -req -in "$fichero.csr" -CA ca.crt -CAkey ca.key -CAcreateserial -days 3650 -out "$fichero.crt" -extfile cliente.ext
