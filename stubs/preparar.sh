@@ -83,7 +83,9 @@ salida="$RAIZ/src/bin/Debug/net48/AEATCOMJ.jar"
 printf '#!/bin/sh\nexec java -jar "$0" "$@"\n' | cat - "$ESTADO/AEATCOMJ.zip" > "$salida"
 chmod +x "$salida"
 
-pgrep -f "Xvfb :99" >/dev/null || { nohup Xvfb :99 -screen 0 1024x768x24 >"$ESTADO/xvfb.log" 2>&1 & }
+# -noreset: else Xvfb resets when its last client leaves (an xdotool poll), and a program that
+# connects meanwhile gets "Could not open display".
+pgrep -f "Xvfb :99" >/dev/null || { nohup Xvfb :99 -noreset -screen 0 1024x768x24 >"$ESTADO/xvfb.log" 2>&1 & }
 pkill -f "aeat[.]py" && sleep 1
 nohup python3 "$AQUI/aeat.py" "$ESTADO" >"$ESTADO/servidor.log" 2>&1 &
 for i in 1 2 3 4 5 6 7 8 9 10; do
