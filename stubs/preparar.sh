@@ -50,7 +50,7 @@ for c in "presentador B12345674 ASESORIA PRUEBAS SL" "persona 12345678Z GARCIA L
     fichero=$1 nif=$2
     shift 2
     if [ ! -f "$fichero.pfx" ] || ! clave_completa "$fichero.key"; then
-        openssl genpkey -quiet -algorithm RSA -out "$fichero.key"
+        rm -f "$fichero.key"
         while ! clave_completa "$fichero.key"; do openssl genpkey -quiet -algorithm RSA -out "$fichero.key"; done
         openssl req -new -key "$fichero.key" -out "$fichero.csr" -subj "/C=ES$([ "$fichero" = persona ] || echo "/O=$*")/CN=$nif $*"
         printf 'extendedKeyUsage=clientAuth\n' > cliente.ext
